@@ -1,0 +1,10 @@
+Imports System.Windows
+
+''' <summary>
+''' Interaction logic for FElementHistory.xaml
+''' </summary>
+Partial Public Class FElementHistory
+    Inherits Window
+
+
+End Class

@@ -1,0 +1,153 @@
+Imports System.Collections.ObjectModel
+Imports System.Data.SqlClient
+Imports System.Windows.Controls
+Imports System.Windows.Controls.DataVisualization.Charting
+Imports System.Windows.Input
+Imports ADECommon
+Imports TORRANOR.Framework.Core
+Imports TORRANOR.Framework.Core.Extensions
+Imports System.Windows
+
+''' <summary>
+''' Draws a numeric node's history as a line of time/value points. New points are appended when
+''' ModuleADE.DataChanged fires.
+''' </summary>
+Public Class ValueElementHistory
+    Inherits System.Windows.Controls.UserControl
+
+    Private m_Points As New ObservableCollection(Of Object)
+    Private m_SourceId As Integer
+    Private m_NodeId As Integer
+    Private m_Node As ADECommon.Node
+    ''' <summary>
+    ''' The first query covers the last 90 days. OnDataChanged then only asks for rows since its
+    ''' previous refresh.
+    ''' </summary>
+    Private m_LastQueryTime As Date = Now.Subtract(New TimeSpan(90, 0, 0, 0))
+
+    Public Sub New(ByVal SourceId As Integer, ByVal NodeId As Integer)
+
+        ' Dieser Aufruf ist für den Designer erforderlich.
+        InitializeComponent()
+
+        ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
+        m_SourceId = SourceId
+        m_NodeId = NodeId
+
+        ' Damit die Größe der Komponente automatisch angepasst wird.
+        Me.Width = Double.NaN
+        Me.Height = Double.NaN
+        ' The node info is read once here. AddPointsToItemsSource needs its ValueType, and a
+        ' Nothing node makes every load fail silently.
+        m_Node = ADECommon.DataInterface.GetNodeInfo(m_SourceId, m_NodeId)
+
+        ' Height is automatic, so this keeps the chart from collapsing.
+        Me.MinHeight = 350
+
+        ' Handle changes to the history entries.
+        AddHandler ModuleADE.DataChanged, AddressOf OnDataChanged
+    End Sub
+
+#Region "Private Methods"
+
+    Private Sub ValueElementHistory_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        ' Define the chart data
+        Dim newSeries As New LineSeries()
+
+        ' First clear the collection, otherwise the series will be added more then once
+        chHistory.Series.Clear()
+        chHistory.Series.Add(newSeries)
+
+        ' set data
+        CType(newSeries, DataPointSeries).DependentValueBinding = New System.Windows.Data.Binding("ValY")
+        CType(newSeries, DataPointSeries).IndependentValueBinding = New System.Windows.Data.Binding("ValX")
+        ' An ObservableCollection is used so that points added later show up without
+        ' rebinding.
+        CType(newSeries, DataPointSeries).ItemsSource = m_Points
+        CType(newSeries, LineSeries).Name = "Datenpunkte"
+        CType(newSeries, LineSeries).Title = "Datenpunkte"
+
+        ' Toggle the data point with a mouse-click
+        CType(newSeries, DataPointSeries).IsSelectionEnabled = True
+        AddHandler CType(newSeries, DataPointSeries).SelectionChanged, AddressOf OnSeriesSelectionChanged
+        AddHandler CType(newSeries, LineSeries).ToolTipOpening, AddressOf OnSeriesToolTipOpening
+
+        ' Now load the history.
+        LoadHistory()
+    End Sub
+
+    Private Sub OnSeriesSelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
+
+    End Sub
+
+    Private Sub OnSeriesToolTipOpening(ByVal sender As Object, ByVal e As System.Windows.Controls.ToolTipEventArgs)
+
+    End Sub
+
+    Private Sub LoadHistory()
+
+        ' Errors are swallowed without logging, and the chart keeps whatever points it already
+        ' has.
+        Try
+            ' Load history
+            Dim dt As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
+            AddPointsToItemsSource(dt)
+
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Sub OnDataChanged(ByVal sender As Object, ByVal e As System.Data.SqlClient.SqlNotificationEventArgs)
+
+        Try
+            ' Load history
+            Dim history As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
+            m_LastQueryTime = Now
+            AddPointsToItemsSource(history)
+
+        Catch ex As Exception
+        End Try
+
+    End Sub
+
+    Private Sub AddPointsToItemsSource(ByVal dt As DataTable)
+
+        ' Bei Werten vom Type Text die entsprechende Kommazahl ermitteln und verwenden.
+        ' Add data here
+        Dim strValueColumn As String = IIf(m_Node.ValueType = ADECommon.LogValueTypes.IntegerValue, "ValueInt", "ValueFloat")
+        Select Case m_Node.ValueType
+            Case ADECommon.LogValueTypes.IntegerValue
+                strValueColumn = "ValueInt"
+            Case ADECommon.LogValueTypes.FloatValue
+                strValueColumn = "ValueFloat"
+            Case ADECommon.LogValueTypes.StringValue
+                strValueColumn = "ValueString"
+        End Select
+        For Each Row As DataRow In dt.Rows
+            ' append points
+            Dim LogTime As DateTime = CType(Row("LogTime"), Date)
+            If m_Node.ValueType = ADECommon.LogValueTypes.StringValue Then
+                Dim myText As String = Row(strValueColumn).ToString()
+                Dim myValue As Single
+                ' Text values are only plotted if they start with a number followed by a
+                ' space. For example, "12.5 kg" gives 12.5, parsed in the current culture.
+                ' Text without a space or with a non-numeric start is skipped.
+                If myText.Contains(" ") Then
+                    If Single.TryParse(myText.Substring(0, myText.IndexOf(" ")).Trim(), myValue) Then
+                        m_Points.Add(New DataPoint(LogTime, myValue))
+                    End If
+                End If
+
+            Else
+                ' A DBNull value throws here and ends the batch. Points already added stay in
+                ' the chart.
+                m_Points.Add(New DataPoint(LogTime, CType(Row(strValueColumn), Double)))
+            End If
+        Next
+
+    End Sub
+
+#End Region
+
+
+End Class
