@@ -9,7 +9,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media.Animation
 Imports Microsoft.Practices.Prism.Regions
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 ''' <summary>
 ''' Interaktionslogik für ADESystemStatePanel.xaml
@@ -135,16 +135,16 @@ Partial Public Class ADESystemStatePanel
 
             If dtAssignedHIDs IsNot Nothing AndAlso dtAssignedHIDs.Rows.Count > 0 Then
                 ' Only the first assigned HID and its first plan are used.
-                Dim dtDRW As DataTable = DataElements.GetAssociatedPlans2HID(XMLProject.ActiveProject.DefaultDataSource, dtAssignedHIDs(0)("HID"))
+                Dim dtDRW As DataTable = DataElements.GetAssociatedPlans2HID(XMLProject.ActiveProject.DefaultDataSource, dtAssignedHIDs.Rows(0)("HID"))
 
                 If dtDRW IsNot Nothing AndAlso dtDRW.Rows.Count > 0 Then
                     ' Escaped because the text goes into an XML attribute.
                     Dim strTime As String = Security.SecurityElement.Escape(dr("ValueString"))
                     Dim strNewXML As String
                     strNewXML = strContentTemplate.Replace("@id", "")
-                    strNewXML = strNewXML.Replace("@hid", dtAssignedHIDs(0)("HID"))
+                    strNewXML = strNewXML.Replace("@hid", dtAssignedHIDs.Rows(0)("HID"))
                     strNewXML = strNewXML.Replace("@Text1", strTime)
-                    strNewXML = strNewXML.Replace("@dwf", dtDRW(0)("DWF_NAME"))
+                    strNewXML = strNewXML.Replace("@dwf", dtDRW.Rows(0)("DWF_NAME"))
                     ' A fixed file name, so each request overwrites the previous one in the
                     ' pick-up folder.
                     IO.File.WriteAllText(IO.Path.Combine(strDirPickUpPath, "rkv_import.xml"), strNewXML, System.Text.Encoding.Default)

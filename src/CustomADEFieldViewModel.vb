@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports ADECommon
 Imports TORRANOR.Framework.Core
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 
 Public Enum ADEBereich
     Kilometer = 11
@@ -78,17 +78,17 @@ Public Class CustomADEFieldViewModel
         End Set
     End Property
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, _
+    Public Sub New(ByVal container As Unity.IUnityContainer, _
                    ByVal appSpace As ApplicationSpace, _
                    ByVal eventaggregator As Microsoft.Practices.Prism.Events.IEventAggregator, _
-                   ByVal ds As TORTERIODataSource)
+                   ByVal ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         Me.RegisterCommand("CommandHistory", AddressOf OnCommandHistory)
         RaiseCanExecuteChanged()
     End Sub
 
-    Private Function LoadAktuellerWert(ByVal ds As TORTERIODataSource) As Object
+    Private Function LoadAktuellerWert(ByVal ds As ISHDataSource) As Object
         Dim value As Object = Nothing
         Try
             If Not HID = String.Empty Then

@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports TORRANOR.Framework.Core
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 Partial Public Class CustomADEField
   Inherits UserControl

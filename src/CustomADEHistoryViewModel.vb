@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Events
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core.Events
 Imports ADECommon
@@ -89,7 +89,7 @@ Public Class CustomADEHistoryViewModel
         End Set
     End Property
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' The command can always execute. Empty input is answered by a message in
@@ -97,7 +97,7 @@ Public Class CustomADEHistoryViewModel
         RegisterCommand(Of Object)("CommandAddValue", AddressOf OnCommandAddValue, AddressOf OnCanCommandAddValue)
     End Sub
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal node As ADECommon.Node, ByVal hid As String, ByVal valueType As ADECommon.LogValueTypes, ByVal unitID As Integer, ByVal fieldName As String)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal node As ADECommon.Node, ByVal hid As String, ByVal valueType As ADECommon.LogValueTypes, ByVal unitID As Integer, ByVal fieldName As String)
 
         Me.New(container, appSpace, eventaggregator, ds)
 

@@ -6,9 +6,9 @@ Imports System.Threading
 Imports System.Windows
 
 Imports System.Windows.Controls
-Imports TORTERIO
-Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.PlugInLib
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Events
 
 
@@ -21,9 +21,9 @@ Public Class ElementInfo
 
 #Region " Variablendeklarationen "
 
-    Dim m_ds As TORTERIODataSource
-    Dim m_Container As Microsoft.Practices.Unity.IUnityContainer
-    Dim m_PManager As TORTERIO.PlugInLib.PlugInManager
+    Dim m_ds As ISHDataSource
+    Dim m_Container As Unity.IUnityContainer
+    Dim m_PManager As ISH.PlugInLib.PlugInManager
     Dim m_SelectedElement As SingleEntryCommandParameter
     Dim m_Node As Node
     Dim m_LastQueryTime As DateTime
@@ -32,7 +32,7 @@ Public Class ElementInfo
 
 #Region " Events "
 
-    Public Sub New(ByVal container As Microsoft.Practices.Unity.IUnityContainer, ByVal eventaggregator As IEventAggregator, ByVal PManager As PlugInManager, ByVal ds As TORTERIODataSource)
+    Public Sub New(ByVal container As Unity.IUnityContainer, ByVal eventaggregator As IEventAggregator, ByVal PManager As PlugInManager, ByVal ds As ISHDataSource)
 
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()

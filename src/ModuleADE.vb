@@ -16,7 +16,7 @@ Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Modularity
 Imports Microsoft.Practices.Prism.Regions
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 <[Module](ModuleName:="ADEModule", OnDemand:=False)> _
 Public Class ModuleADE

@@ -1,11 +1,11 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.LogHandler
+Imports ISH.XMLStructure
+Imports ISH.LogHandler
 Imports System.IO
 Imports System.Data.SqlClient
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports ADECommon
 
 ''' <summary>
@@ -79,7 +79,7 @@ Public Class NodeConfigViewModel
 
 #Region " Constructor "
 
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         m_ds = ds
         m_Container = container
         m_AppSpace = appSpace

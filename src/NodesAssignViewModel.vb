@@ -1,10 +1,10 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
-Imports TORTERIO.XMLStructure
-Imports TORTERIO.LogHandler
+Imports ISH.XMLStructure
+Imports ISH.LogHandler
 Imports System.Data.SqlClient
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports ADECommon
 
 ''' <summary>
@@ -110,7 +110,7 @@ Public Class NodesAssignViewModel
 
 #Region " Constructor "
 
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
         MyBase.New(eventaggregator, appSpace, container, ds)
 
         ' This runs before the commands exist, so the path it triggers (SelectedSource, then
