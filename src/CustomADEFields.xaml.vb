@@ -17,11 +17,11 @@ Partial Public Class CustomADEField
   End Property
 
   Public Shared Property ShowFieldNameLabelProperty As DependencyProperty = DependencyProperty.Register("ShowFieldNameLabel", GetType(Boolean), GetType(CustomADEField), New PropertyMetadata(True))
-  Public Property ShowFieldNameLabel() As String
+  Public Property ShowFieldNameLabel() As Boolean
     Get
-      Return CStr(GetValue(ShowFieldNameLabelProperty))
+      Return CBool(GetValue(ShowFieldNameLabelProperty))
     End Get
-    Set(ByVal Value As String)
+    Set(ByVal Value As Boolean)
       SetValue(ShowFieldNameLabelProperty, Value)
     End Set
   End Property

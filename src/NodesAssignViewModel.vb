@@ -229,6 +229,7 @@ Public Class NodesAssignViewModel
             oDataTable.Columns.Add("SourceName", GetType(String))
             oDataTable.Columns.Add("Name", GetType(String))
             oDataTable.Columns.Add("DisplayName", GetType(String))
+            oDataTable.Columns.Add("Description", GetType(String))
             oDataTable.Columns.Add("NodeType", GetType(Integer))
             oDataTable.Columns.Add("ValueType", GetType(Integer))
             oDataTable.Columns.Add("ValueString", GetType(String))
@@ -243,6 +244,7 @@ Public Class NodesAssignViewModel
                 oRow("SourceName") = sSourceName
                 oRow("Name") = oNodeInfo.Name
                 oRow("DisplayName") = oNodeInfo.DisplayName
+                oRow("Description") = oNodeInfo.Description
                 oRow("NodeType") = oNodeInfo.NodeType
                 oRow("ValueType") = oNodeInfo.ValueType
                 oRow("ValueString") = sVal
