@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports System.Threading
 Imports ISH.ISH2DEngine.ISHDocuments
 Imports ISH.PlugInLib
@@ -39,8 +40,30 @@ Public Class Host
         Container.RegisterInstance(PlugInManager)
         Container.RegisterInstance(Of ISHDataSource)(DefaultDataSource)
 
-        If SynchronizationContext.Current Is Nothing Then SynchronizationContext.SetSynchronizationContext(New SynchronizationContext())
+        SynchronizationContext.SetSynchronizationContext(New UIThreadContext())
     End Sub
+
+    ''' <summary>
+    ''' The module's UI thread: what is posted to it runs there one after the other, in order.
+    ''' </summary>
+    Private Class UIThreadContext
+        Inherits SynchronizationContext
+
+        Private ReadOnly m_Posted As New BlockingCollection(Of Action)
+
+        Public Sub New()
+            Dim uiThread As New Thread(Sub()
+                                           For Each posted In m_Posted.GetConsumingEnumerable()
+                                               posted()
+                                           Next
+                                       End Sub) With {.IsBackground = True}
+            uiThread.Start()
+        End Sub
+
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            m_Posted.Add(Sub() d(state))
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Resolves the module from the container and initialises it, as the host's module loader does.
