@@ -215,7 +215,7 @@ Namespace TORRANOR.Framework.Core
 
     ''' <summary>
     ''' The plant elements and drawings of a data source: table Element (HID, GUID, Name,
-    ''' ParentHID) and table Plan2HID (HID, DWF_NAME), as the host example fills them.
+    ''' ParentHID) and table Plan2HID (HID, DWF_NAME), as the host keeps them.
     ''' </summary>
     Public NotInheritable Class DataElements
 
