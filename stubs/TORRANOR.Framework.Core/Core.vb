@@ -188,12 +188,10 @@ Namespace TORRANOR.Framework.Core
         Public Sub New(hid As HID, guid As Guid, entry As PIDXEntry)
             Me.HID = hid
             Me.GUID = guid
-            Me.Entry = entry
         End Sub
 
         Public ReadOnly Property HID As HID
         Public ReadOnly Property GUID As Guid
-        Public ReadOnly Property Entry As PIDXEntry
     End Class
 
     ''' <summary>

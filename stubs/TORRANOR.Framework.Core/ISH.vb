@@ -159,7 +159,7 @@ End Namespace
 Namespace ISH.XMLConfiguration
 
     ''' <summary>
-    ''' The host's settings; the host (here its example) fills Properties.
+    ''' The host's settings, as the host fills Properties.
     ''' </summary>
     Public NotInheritable Class PropertyService
         Public Shared ReadOnly Property Properties As New Dictionary(Of String, String)
