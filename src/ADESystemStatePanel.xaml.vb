@@ -71,7 +71,7 @@ Partial Public Class ADESystemStatePanel
                 For Each drNode In dt_moveNodes.Rows
                     ' An alarm event is a node with ValueType 1 and ValueInt 100000; all other
                     ' nodes are ignored.
-                    If drNode("ValueType") = 1 AndAlso drNode("ValueInt") = 100000 Then
+                    If drNode("ValueType") = 1 AndAlso Not IsDBNull(drNode("ValueInt")) AndAlso drNode("ValueInt") = 100000 Then
                         'this is an Event of ADE
                         Dim drKLartext As DataRow() = dt_moveNodes.Select("Name='" & drNode("Name") & "_Klartext'")
                         If drKLartext IsNot Nothing AndAlso drKLartext.Length > 0 Then
@@ -158,6 +158,7 @@ Partial Public Class ADESystemStatePanel
     Private Sub cmdQuitt_Click(sender As Object, e As RoutedEventArgs)
         Dim lstEventData As List(Of DataRow) = CType(lstEvents.ItemsSource, List(Of DataRow))
         lstEventData.Remove(CType(sender.Tag, DataRow))
+        lstEvents.Items.Refresh()
         ' Once the last event is acknowledged, an empty reset.xml is written to the pick-up
         ' folder.
         If lstEventData.Count = 0 Then

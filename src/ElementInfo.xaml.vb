@@ -84,6 +84,7 @@ Public Class ElementInfo
                     cmbNode.SelectedItem = NodeList.DefaultView.Item(0)
                 Else
                     cmbNode.ItemsSource = Nothing
+                    ShowNodeValue()
                 End If
             End If
         Catch ex As Exception

@@ -16,8 +16,8 @@ Public Class StateElementHistory
     Private m_SourceId As Integer
     Private m_NodeId As Integer
     ''' <summary>
-    ''' The first query goes back 90 days. OnDataChanged moves this forward to the time of each
-    ''' refresh.
+    ''' The first query goes back 90 days. LoadHistory and OnDataChanged move this forward to the
+    ''' time of each query.
     ''' </summary>
     Private m_LastQueryTime As Date = Now.Subtract(New TimeSpan(90, 0, 0, 0))
 
@@ -53,6 +53,7 @@ Public Class StateElementHistory
 
         Try
             Dim dt As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
+            m_LastQueryTime = Now
             ' The table returned by GetNodeHistory must not already have a StateText column.
             ' Otherwise Add throws and the load stops in the catch below.
             dt.Columns.Add("StateText", GetType(String))

@@ -20,8 +20,8 @@ Public Class ValueElementHistory
     Private m_NodeId As Integer
     Private m_Node As ADECommon.Node
     ''' <summary>
-    ''' The first query covers the last 90 days. OnDataChanged then only asks for rows since its
-    ''' previous refresh.
+    ''' The first query covers the last 90 days. LoadHistory and OnDataChanged then only ask for
+    ''' rows since the previous query.
     ''' </summary>
     Private m_LastQueryTime As Date = Now.Subtract(New TimeSpan(90, 0, 0, 0))
 
@@ -91,6 +91,7 @@ Public Class ValueElementHistory
         Try
             ' Load history
             Dim dt As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
+            m_LastQueryTime = Now
             AddPointsToItemsSource(dt)
 
         Catch ex As Exception
