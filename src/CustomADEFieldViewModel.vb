@@ -123,6 +123,8 @@ Public Class CustomADEFieldViewModel
         ' The lookup and the value query run off the UI thread. LoadAktuellerWert also sets
         ' m_Node there, and it is read after the await.
         Dim value = Await Task.Run(Function() LoadAktuellerWert(m_ds))
+        ' A newer selection has started its own load meanwhile, so this result is stale.
+        If Not [row] Is m_Row Then Return True
 
         ' Nothing means no HID, no assigned node or a failed load, and the text then stays
         ' empty. A value is only returned when m_Node was set, so m_Node is not Nothing below.

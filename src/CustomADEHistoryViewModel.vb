@@ -146,10 +146,10 @@ Public Class CustomADEHistoryViewModel
                 Me.HistoryElements = ResultTable.DefaultView
                 ' Highest sequence first, so the newest entry is at the top.
                 Me.HistoryElements.Sort = "Sequence desc"
-
-                ' Set date field
-                Me.PickedDate = Now
             End If
+
+            ' Set date field, also for a field without a node yet
+            Me.PickedDate = Now
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(CustomADEHistoryViewModel), "Fehler beim Laden der Historie", ex)
         End Try

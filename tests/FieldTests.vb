@@ -1,3 +1,5 @@
+Imports System.Collections.Concurrent
+Imports System.Threading
 Imports ADECommon
 Imports ISH.XMLStructure
 Imports TORRANOR.Framework.Core
@@ -61,6 +63,34 @@ Public Class FieldTests
     End Function
 
     <Fact>
+    Public Sub AnEarlierElementsLoadFinishingLast_LeavesTheNewerElementsValue()
+        AddValue(HistoryViewModel(Nothing, LogValueTypes.BoolValue), "False", #1/2/2026#)
+        Dim field = m_Host.Container.Resolve(Of CustomADEFieldViewModel)()
+        field.FieldName = "Geprüft"
+        ' Holds what the loads hand back to the UI thread, so the test says in which order they run.
+        Dim uiThread As New HeldPosts()
+        SynchronizationContext.SetSynchronizationContext(uiThread)
+
+        Dim earlier = field.SelectedElementChanged(ElementRow("=K1"))
+        Dim earlierLoaded = uiThread.Posted.Take()
+        Dim newer = field.SelectedElementChanged(ElementRow("=K2"))
+        uiThread.Posted.Take()()
+        earlierLoaded()
+
+        Assert.Equal("", field.DisplayText)
+    End Sub
+
+    Private Class HeldPosts
+        Inherits SynchronizationContext
+
+        Public ReadOnly Posted As New BlockingCollection(Of Action)
+
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            Posted.Add(Sub() d(state))
+        End Sub
+    End Class
+
+    <Fact>
     Public Sub AddingAValue_CreatesAndLinksTheFieldsDataPointOnce_LogsIt_AndTellsListeners()
         Dim told As New List(Of ADEFieldValueChangedEventArgs)
         m_Host.EventAggregator.GetEvent(Of ADEFieldValueChangedEvent)().Subscribe(AddressOf told.Add)
@@ -91,6 +121,16 @@ Public Class FieldTests
         Dim history = HistoryViewModel(FieldNode(), valueType)
 
         Assert.Equal(shown, history.HistoryElements(0)("DisplayValue"))
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstValueOfANewField_WithNoDateChosen_IsLoggedNow()
+        Dim history = HistoryViewModel(Nothing, LogValueTypes.IntegerValue)
+        history.NewValue = "12"
+
+        history("CommandAddValue").Execute(Nothing)
+
+        Assert.InRange(FieldNode().ValueTime, Now.AddMinutes(-1), Now)
     End Sub
 
     <Fact>
