@@ -100,9 +100,10 @@ Public Class ElementInfo
         Try
             If Not m_Node Is Nothing Then
                 Dim NodeHistory As DataTable = DataInterface.GetNodeHistory(m_Node.SourceId, m_Node.NodeId, m_LastQueryTime)
-                ' The next check starts from this moment.
-                m_LastQueryTime = Now
                 If NodeHistory.Rows.Count > 0 Then
+                    ' The next check starts after the newest row found, so a value stored while
+                    ' this query ran is still found.
+                    m_LastQueryTime = NodeHistory.Compute("Max(LogTime)", "")
                     m_SyncContext.Post(AddressOf OnDataChangedSync, Nothing)
                 End If
             End If
@@ -113,6 +114,8 @@ Public Class ElementInfo
     End Sub
 
     Private Sub OnDataChangedSync()
+        ' Editing another object since the post has cleared the node.
+        If m_Node Is Nothing Then Return
         m_Node = DataInterface.GetNodeInfo(m_Node.SourceId, m_Node.NodeId)
         ShowNodeValue()
     End Sub
@@ -169,7 +172,7 @@ Public Class ElementInfo
 
             popFrm.Show()
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(ElementInfo), "Fehler beim öffnen der ADE Historie.", ex)
         End Try
     End Sub
 

@@ -17,7 +17,7 @@ Public Class StateElementHistory
     Private m_NodeId As Integer
     ''' <summary>
     ''' The first query goes back 90 days. LoadHistory and OnDataChanged move this forward to the
-    ''' time of each query.
+    ''' newest LogTime each query found.
     ''' </summary>
     Private m_LastQueryTime As Date = Now.Subtract(New TimeSpan(90, 0, 0, 0))
 
@@ -42,18 +42,27 @@ Public Class StateElementHistory
         ' Now load the current values from each element.
         LoadHistory()
 
-        ' Handle changes to the history entries.
-        AddHandler ModuleADE.DataChanged, AddressOf OnDataChanged
-
     End Sub
 
 #Region "Private Methods"
+
+    ''' <summary>
+    ''' Changes to the history entries are handled only while the control is shown, so a closed
+    ''' one is released.
+    ''' </summary>
+    Private Sub StateElementHistory_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        AddHandler ModuleADE.DataChanged, AddressOf OnDataChanged
+    End Sub
+
+    Private Sub StateElementHistory_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ModuleADE.DataChanged, AddressOf OnDataChanged
+    End Sub
 
     Private Sub LoadHistory()
 
         Try
             Dim dt As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
-            m_LastQueryTime = Now
+            If dt.Rows.Count > 0 Then m_LastQueryTime = dt.Compute("Max(LogTime)", "")
             ' The table returned by GetNodeHistory must not already have a StateText column.
             ' Otherwise Add throws and the load stops in the catch below.
             dt.Columns.Add("StateText", GetType(String))
@@ -117,10 +126,10 @@ Public Class StateElementHistory
 
         Try
             ' Only rows logged since the last query are fetched. The marker is then moved
-            ' forward to the current time.
+            ' forward to the newest of them, so a row stored while the query ran is not skipped.
             Dim history As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
             history.Columns.Add("StateText", GetType(String))
-            m_LastQueryTime = Now
+            If history.Rows.Count > 0 Then m_LastQueryTime = history.Compute("Max(LogTime)", "")
             ' If the first load failed, DataSource is Nothing and the fetched rows are not
             ' shown.
             If dgHistory.DataSource IsNot Nothing Then

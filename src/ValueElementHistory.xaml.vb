@@ -21,7 +21,7 @@ Public Class ValueElementHistory
     Private m_Node As ADECommon.Node
     ''' <summary>
     ''' The first query covers the last 90 days. LoadHistory and OnDataChanged then only ask for
-    ''' rows since the previous query.
+    ''' rows after the newest one already added.
     ''' </summary>
     Private m_LastQueryTime As Date = Now.Subtract(New TimeSpan(90, 0, 0, 0))
 
@@ -38,14 +38,11 @@ Public Class ValueElementHistory
         Me.Width = Double.NaN
         Me.Height = Double.NaN
         ' The node info is read once here. AddPointsToItemsSource needs its ValueType, and a
-        ' Nothing node makes every load fail silently.
+        ' Nothing node makes every load fail.
         m_Node = ADECommon.DataInterface.GetNodeInfo(m_SourceId, m_NodeId)
 
         ' Height is automatic, so this keeps the chart from collapsing.
         Me.MinHeight = 350
-
-        ' Handle changes to the history entries.
-        AddHandler ModuleADE.DataChanged, AddressOf OnDataChanged
     End Sub
 
 #Region "Private Methods"
@@ -74,6 +71,14 @@ Public Class ValueElementHistory
 
         ' Now load the history.
         LoadHistory()
+
+        ' Handle changes to the history entries while the control is shown, so a closed one is
+        ' released.
+        AddHandler ModuleADE.DataChanged, AddressOf OnDataChanged
+    End Sub
+
+    Private Sub ValueElementHistory_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ModuleADE.DataChanged, AddressOf OnDataChanged
     End Sub
 
     Private Sub OnSeriesSelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
@@ -86,15 +91,16 @@ Public Class ValueElementHistory
 
     Private Sub LoadHistory()
 
-        ' Errors are swallowed without logging, and the chart keeps whatever points it already
-        ' has.
+        ' Errors are logged, and the chart keeps whatever points it already has. The query time
+        ' moves on only after the points are added, so a failed batch is asked for again.
         Try
             ' Load history
             Dim dt As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
-            m_LastQueryTime = Now
             AddPointsToItemsSource(dt)
+            If dt.Rows.Count > 0 Then m_LastQueryTime = dt.Compute("Max(LogTime)", "")
 
         Catch ex As Exception
+            ISH.LogHandler.LogError(GetType(ValueElementHistory), "Error while loading ValueElement history.", ex)
         End Try
     End Sub
 
@@ -103,10 +109,11 @@ Public Class ValueElementHistory
         Try
             ' Load history
             Dim history As DataTable = ADECommon.DataInterface.GetNodeHistory(m_SourceId, m_NodeId, m_LastQueryTime)
-            m_LastQueryTime = Now
             AddPointsToItemsSource(history)
+            If history.Rows.Count > 0 Then m_LastQueryTime = history.Compute("Max(LogTime)", "")
 
         Catch ex As Exception
+            ISH.LogHandler.LogError(GetType(ValueElementHistory), "Error while updating ValueElement history.", ex)
         End Try
 
     End Sub
@@ -139,9 +146,9 @@ Public Class ValueElementHistory
                     End If
                 End If
 
-            Else
-                ' A DBNull value throws here and ends the batch. Points already added stay in
-                ' the chart.
+            ElseIf Not IsDBNull(Row(strValueColumn)) Then
+                ' A row without a value in this column, such as one logged before the node's
+                ' value type was changed, gives no point.
                 m_Points.Add(New DataPoint(LogTime, CType(Row(strValueColumn), Double)))
             End If
         Next
