@@ -55,6 +55,13 @@ Partial Public Class ADESystemStatePanel
         AddHandler ModuleADE.DataChanged, AddressOf OnDataChanged
     End Sub
 
+    ''' <summary>
+    ''' Ends what Loaded subscribed, so a panel shown again queries once per change and a closed
+    ''' one is released. The next Loaded subscribes again.
+    ''' </summary>
+    Private Sub ADESystemStatePanel_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ModuleADE.DataChanged, AddressOf OnDataChanged
+    End Sub
 
 #End Region
 
@@ -73,7 +80,7 @@ Partial Public Class ADESystemStatePanel
                     ' nodes are ignored.
                     If drNode("ValueType") = 1 AndAlso Not IsDBNull(drNode("ValueInt")) AndAlso drNode("ValueInt") = 100000 Then
                         'this is an Event of ADE
-                        Dim drKLartext As DataRow() = dt_moveNodes.Select("Name='" & drNode("Name") & "_Klartext'")
+                        Dim drKLartext As DataRow() = dt_moveNodes.Select("Name='" & drNode("Name").ToString().Replace("'", "''") & "_Klartext'")
                         If drKLartext IsNot Nothing AndAlso drKLartext.Length > 0 Then
                             ' Overwrites ValueString in the row itself, because the list template
                             ' binds to it. Example: ">  DisplayName Text  dd.MM.yyyy HH:mm:ss  <".

@@ -67,9 +67,9 @@ Partial Public Class CustomADEField
       ' The view model comes from the Unity container of the region manager found for this
       ' control.
       Dim regManager As TORRANORRegionManager = DirectCast(TORRANORRegionManager.FindRegionManager(Me), TORRANORRegionManager)
-      If Not regManager Is Nothing Then
-        m_ViewModel = regManager.AppSpace.UnityContainer.Resolve(Of CustomADEFieldViewModel)()
-      End If
+      ' Without one the control stays empty until a later Loaded finds one.
+      If regManager Is Nothing Then Return
+      m_ViewModel = regManager.AppSpace.UnityContainer.Resolve(Of CustomADEFieldViewModel)()
 
       m_ViewModel.FieldName = Me.FieldName
       m_ViewModel.ValueType = Me.LogValueType
