@@ -308,6 +308,8 @@ Public Class ModuleADE
         If Not disposedValue Then
             'unregister from change notifications
             ChangeNotifications.StopChangeNotifications()
+            RemoveHandler ChangeNotifications.DataChanged, AddressOf OnNodeDataChanged
+            m_DataChangedRetriggerTimer.Dispose()
         End If
         disposedValue = True
     End Sub

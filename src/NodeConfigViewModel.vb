@@ -242,7 +242,7 @@ Public Class NodeConfigViewModel
     ''' </summary>
     Private Sub OnTableRowDeleted(sender As Object, e As DataRowChangeEventArgs)
         Try
-            If MsgBox(My.Resources.strDeleteNodeQuestion, MsgBoxStyle.ApplicationModal Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.Critical, "Datenpunkt löschen...") = MsgBoxResult.Yes Then
+            If MsgBox(My.Resources.strDeleteNodeQuestion, MsgBoxStyle.ApplicationModal Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Datenpunkt löschen...") = MsgBoxResult.Yes Then
                 Dim iNodeId As Integer = CInt(e.Row("NodeId", DataRowVersion.Original))
                 ' Links to elements are removed before the data point itself.
                 DataInterface.DeleteNodeToAssigns(CInt(m_SelectedSource("SourceId")), iNodeId)
@@ -267,9 +267,11 @@ Public Class NodeConfigViewModel
             If e.Row("NodeId").ToString = String.Empty Then
                 ' CreateNode takes the value type before the node type, and SetNodeInfo takes
                 ' them in the reverse order. The returned id is stored in the row so later
-                ' edits take the update branch.
+                ' edits take the update branch, and accepted so a delete finds it in the
+                ' Original version.
                 e.Row("NodeId") = DataInterface.CreateNode(CInt(m_SelectedSource("SourceId")), e.Row("Name").ToString, e.Row("DisplayName").ToString, e.Row("Description").ToString,
                                                            CType(CInt(e.Row("ValueType")), LogValueTypes), CType(CInt(e.Row("NodeType")), ADECommon.NodeTypes))
+                e.Row.AcceptChanges()
             Else
                 DataInterface.SetNodeInfo(CInt(m_SelectedSource("SourceId")), CInt(e.Row("NodeId")), e.Row("Name").ToString, e.Row("DisplayName").ToString, e.Row("Description").ToString,
                                           CType(CInt(e.Row("NodeType")), ADECommon.NodeTypes), CType(CInt(e.Row("ValueType")), LogValueTypes))

@@ -298,10 +298,15 @@ Public Class NodesAssignViewModel
     ''' row is removed and the list is not reloaded.
     ''' </summary>
     Private Sub OnDeleteAssign(param As Object)
-        If MsgBox("Wollen Sie die Zuweisung wirklich löschen?", MsgBoxStyle.ApplicationModal Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Zuweisung löschen...") = MsgBoxResult.Yes Then
-            DataInterface.DeleteNodeToAssign(m_SelectedNode("SourceId"), m_SelectedNode("NodeId"), m_SelectedElement.HID.ToString)
-            m_SelectedNode.Row.Delete()
-        End If
+        If m_SelectedNode Is Nothing OrElse m_SelectedElement Is Nothing Then Return
+        Try
+            If MsgBox("Wollen Sie die Zuweisung wirklich löschen?", MsgBoxStyle.ApplicationModal Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Zuweisung löschen...") = MsgBoxResult.Yes Then
+                DataInterface.DeleteNodeToAssign(m_SelectedNode("SourceId"), m_SelectedNode("NodeId"), m_SelectedElement.HID.ToString)
+                m_SelectedNode.Row.Delete()
+            End If
+        Catch ex As Exception
+            ShowError(GetType(NodeAssign), "Fehler beim löschen der Zuweisung.", ex)
+        End Try
     End Sub
 
 #End Region
