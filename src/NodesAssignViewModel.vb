@@ -137,6 +137,8 @@ Public Class NodesAssignViewModel
 
         If e.Command.Name = "TORRANOR_Object_Edit" OrElse e.Command.Name = "TORRANOR_Object_View" Then
             LoadAssignedNodes()
+            ' OnCanAssignNode depends on the element too.
+            m_CommandAssignNode.RaiseCanExecuteChanged()
         End If
     End Sub
 
