@@ -71,10 +71,11 @@ Public Class FieldTests
         Dim uiThread As New HeldPosts()
         SynchronizationContext.SetSynchronizationContext(uiThread)
 
-        Dim earlier = field.SelectedElementChanged(ElementRow("=K1"))
+        ' A load done before its await hands nothing back, so the earlier one is started until one does.
+        Do
+        Loop While field.SelectedElementChanged(ElementRow("=K1")).IsCompleted
         Dim earlierLoaded = uiThread.Posted.Take()
-        Dim newer = field.SelectedElementChanged(ElementRow("=K2"))
-        uiThread.Posted.Take()()
+        If Not field.SelectedElementChanged(ElementRow("=K2")).IsCompleted Then uiThread.Posted.Take()()
         earlierLoaded()
 
         Assert.Equal("", field.DisplayText)
