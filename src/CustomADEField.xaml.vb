@@ -80,7 +80,7 @@ Partial Public Class CustomADEField
       ' selected element, which is handed to the view model.
       Me.grdMain.DataContext = m_ViewModel
 
-      Await m_ViewModel?.SelectedElementChanged(Me.DataContext)
+      Await m_ViewModel.SelectedElementChanged(Me.DataContext)
     End If
   End Sub
 
@@ -90,7 +90,7 @@ Partial Public Class CustomADEField
     ' instead.
     Me.IsEnabled = False
     If Not m_ViewModel Is Nothing Then
-      Await m_ViewModel?.SelectedElementChanged(Me.DataContext)
+      Await m_ViewModel.SelectedElementChanged(Me.DataContext)
     End If
     Me.IsEnabled = True
   End Sub
