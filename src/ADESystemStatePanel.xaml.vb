@@ -74,17 +74,17 @@ Partial Public Class ADESystemStatePanel
             Dim newEvents As New List(Of DataRow)
 
             For Each dr_Source As DataRow In dtSources.Rows
-                Dim dt_moveNodes As DataTable = ADECommon.DataInterface.GetNodes(CInt(dr_Source("SourceId")))
-                For Each drNode In dt_moveNodes.Rows
+                Dim dt_Nodes As DataTable = ADECommon.DataInterface.GetNodes(CInt(dr_Source("SourceId")))
+                For Each drNode In dt_Nodes.Rows
                     ' An alarm event is a node with ValueType 1 and ValueInt 100000; all other
                     ' nodes are ignored.
                     If drNode("ValueType") = 1 AndAlso Not IsDBNull(drNode("ValueInt")) AndAlso drNode("ValueInt") = 100000 Then
                         'this is an Event of ADE
-                        Dim drKLartext As DataRow() = dt_moveNodes.Select("Name='" & drNode("Name").ToString().Replace("'", "''") & "_Klartext'")
-                        If drKLartext IsNot Nothing AndAlso drKLartext.Length > 0 Then
+                        Dim drKlartext As DataRow() = dt_Nodes.Select("Name='" & drNode("Name").ToString().Replace("'", "''") & "_Klartext'")
+                        If drKlartext IsNot Nothing AndAlso drKlartext.Length > 0 Then
                             ' Overwrites ValueString in the row itself, because the list template
                             ' binds to it. Example: ">  DisplayName Text  dd.MM.yyyy HH:mm:ss  <".
-                            drNode("ValueString") = ">  " & Trim(drNode("DisplayName")) & " " & Trim(drKLartext(0)("ValueString")) & "  " & CDate(drNode("ValueTime")).ToString("dd.MM.yyyy HH:mm:ss") & "  <"
+                            drNode("ValueString") = ">  " & Trim(drNode("DisplayName")) & " " & Trim(drKlartext(0)("ValueString")) & "  " & CDate(drNode("ValueTime")).ToString("dd.MM.yyyy HH:mm:ss") & "  <"
                             newEvents.Add(drNode)
                         End If
                     End If
@@ -108,7 +108,7 @@ Partial Public Class ADESystemStatePanel
 
 #End Region
 
-#Region "Trigger Late Materials"
+#Region "Fading and Buttons"
 
     Private Sub FadeIn()
         Dim da As DoubleAnimation = New DoubleAnimation(100, New Duration(New TimeSpan(0, 0, 0, 0, m_FadeDuration)))
@@ -146,11 +146,11 @@ Partial Public Class ADESystemStatePanel
 
                 If dtDRW IsNot Nothing AndAlso dtDRW.Rows.Count > 0 Then
                     ' Escaped because the text goes into an XML attribute.
-                    Dim strTime As String = Security.SecurityElement.Escape(dr("ValueString"))
+                    Dim strText As String = Security.SecurityElement.Escape(dr("ValueString"))
                     Dim strNewXML As String
                     strNewXML = strContentTemplate.Replace("@id", "")
                     strNewXML = strNewXML.Replace("@hid", dtAssignedHIDs.Rows(0)("HID"))
-                    strNewXML = strNewXML.Replace("@Text1", strTime)
+                    strNewXML = strNewXML.Replace("@Text1", strText)
                     strNewXML = strNewXML.Replace("@dwf", dtDRW.Rows(0)("DWF_NAME"))
                     ' A fixed file name, so each request overwrites the previous one in the
                     ' pick-up folder.
@@ -186,8 +186,8 @@ Partial Public Class ADESystemStatePanel
         If drmRegionManager IsNot Nothing Then
             Dim dtAssignedHIDs As DataTable = ADECommon.DataInterface.GetAssignedHIDs(dr("SourceId"), dr("NodeId"))
             If dtAssignedHIDs IsNot Nothing AndAlso dtAssignedHIDs.Rows.Count > 0 Then
-                Dim peFunctin As PIDXEntry = DataElements.SelectElement(CType(drmRegionManager.AppSpace.UnityContainer.Resolve(Of ISHDataSource)(), ISHSqlServerDS), New HID(CStr(dtAssignedHIDs.Rows(0)("HID"))), "")
-                drmRegionManager.AppSpace.GetCommand("TORRANOR_SelectInObjectTree").Execute(New SingleEntryCommandParameter(peFunctin.HID, peFunctin.GUID, peFunctin))
+                Dim peFunction As PIDXEntry = DataElements.SelectElement(CType(drmRegionManager.AppSpace.UnityContainer.Resolve(Of ISHDataSource)(), ISHSqlServerDS), New HID(CStr(dtAssignedHIDs.Rows(0)("HID"))), "")
+                drmRegionManager.AppSpace.GetCommand("TORRANOR_SelectInObjectTree").Execute(New SingleEntryCommandParameter(peFunction.HID, peFunction.GUID, peFunction))
             Else
                 MsgBox("Zu diesem Element gibt es leider noch keine Zuweisung.", vbInformation)
             End If

@@ -40,7 +40,7 @@ Public Class ElementInfo
         m_ds = ds
         m_Container = container
         m_PManager = PManager
-        eventaggregator.GetEvent(Of Events.CommandExecutedEvent).Subscribe(AddressOf OnCommandExcecuted)
+        eventaggregator.GetEvent(Of Events.CommandExecutedEvent).Subscribe(AddressOf OnCommandExecuted)
         Me.Width = Double.NaN
         Me.Height = Double.NaN
 
@@ -55,7 +55,7 @@ Public Class ElementInfo
 
 #Region " Function by Events"
 
-    Private Sub OnCommandExcecuted(ByVal e As Events.CommandExecutedEventArgs)
+    Private Sub OnCommandExecuted(ByVal e As Events.CommandExecutedEventArgs)
         Try
             If (e.Command.Name = "TORRANOR_Object_Edit") Then
 
@@ -134,8 +134,7 @@ Public Class ElementInfo
                             ' The stored colour is an ARGB integer. Alpha is forced to 255, so
                             ' &H80FF0000 is shown as opaque red (R=255, G=0, B=0).
                             Dim StateColor As System.Drawing.Color = System.Drawing.Color.FromArgb(StateInfo.Rows(0).Item("Color"))
-                            Dim MedColor As New System.Windows.Media.Color
-                            MedColor = Media.Color.FromArgb(&HFF, StateColor.R, StateColor.G, StateColor.B)
+                            Dim MedColor As System.Windows.Media.Color = Media.Color.FromArgb(&HFF, StateColor.R, StateColor.G, StateColor.B)
                             txtValue.Background = New Windows.Media.SolidColorBrush(MedColor)
                         End If
                     Case LogValueTypes.SollWert

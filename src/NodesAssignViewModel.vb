@@ -159,7 +159,7 @@ Public Class NodesAssignViewModel
             LoadNodes()
 
             If iCurrentNodeId.HasValue Then
-                Dim oRows = Me.Nodes.Cast(Of Object)().Select(Function(row) row).Where(Function(row) row("NodeId") = iCurrentNodeId)
+                Dim oRows = Me.Nodes.Cast(Of Object)().Where(Function(row) row("NodeId") = iCurrentNodeId)
 
                 If oRows.Count > 0 Then SelectedNodeToAssign = CType(oRows.ElementAtOrDefault(0), DataRowView)
             End If
@@ -277,8 +277,8 @@ Public Class NodesAssignViewModel
                 ' Builds a filter such as "SourceId=3 AND NodeId=17". The duplicate check uses
                 ' only the list loaded for the current element and is skipped when that list
                 ' is Nothing.
-                Dim oAssinedNodes() As DataRow = m_AssignedNodes.Table.Select("SourceId=" & m_SelectedSource("SourceId") & " AND NodeId=" & m_SelectedNodeToAssign("NodeId"))
-                If oAssinedNodes IsNot Nothing AndAlso oAssinedNodes.Length > 0 Then
+                Dim oAssignedNodes() As DataRow = m_AssignedNodes.Table.Select("SourceId=" & m_SelectedSource("SourceId") & " AND NodeId=" & m_SelectedNodeToAssign("NodeId"))
+                If oAssignedNodes IsNot Nothing AndAlso oAssignedNodes.Length > 0 Then
                     MsgBox("Datenpunkt ist bereits zugewiesen.", MsgBoxStyle.ApplicationModal Or MsgBoxStyle.Information, "Datenpunkt zuweisen...")
                     bAssign = False
                 End If
