@@ -172,7 +172,7 @@ Public Class StateElementHistory
 
         Try
             Dim dgHistory As DataGridView = CType(sender, DataGridView)
-            Dim dr As DataRow = CType(CType(dgHistory.Rows(e.RowIndex).DataBoundItem, DataRowView).Row, DataRow)
+            Dim dr As DataRow = CType(dgHistory.Rows(e.RowIndex).DataBoundItem, DataRowView).Row
             Dim row As DataGridViewRow = dgHistory.Rows(e.RowIndex)
             ' Float and string rows have no ValueInt and keep the default background.
             If Not IsDBNull(dr("ValueInt")) Then

@@ -56,18 +56,18 @@ Public Class ValueElementHistory
         chHistory.Series.Add(newSeries)
 
         ' set data
-        CType(newSeries, DataPointSeries).DependentValueBinding = New System.Windows.Data.Binding("ValY")
-        CType(newSeries, DataPointSeries).IndependentValueBinding = New System.Windows.Data.Binding("ValX")
+        newSeries.DependentValueBinding = New System.Windows.Data.Binding("ValY")
+        newSeries.IndependentValueBinding = New System.Windows.Data.Binding("ValX")
         ' An ObservableCollection is used so that points added later show up without
         ' rebinding.
-        CType(newSeries, DataPointSeries).ItemsSource = m_Points
-        CType(newSeries, LineSeries).Name = "Datenpunkte"
-        CType(newSeries, LineSeries).Title = "Datenpunkte"
+        newSeries.ItemsSource = m_Points
+        newSeries.Name = "Datenpunkte"
+        newSeries.Title = "Datenpunkte"
 
         ' Toggle the data point with a mouse-click
-        CType(newSeries, DataPointSeries).IsSelectionEnabled = True
-        AddHandler CType(newSeries, DataPointSeries).SelectionChanged, AddressOf OnSeriesSelectionChanged
-        AddHandler CType(newSeries, LineSeries).ToolTipOpening, AddressOf OnSeriesToolTipOpening
+        newSeries.IsSelectionEnabled = True
+        AddHandler newSeries.SelectionChanged, AddressOf OnSeriesSelectionChanged
+        AddHandler newSeries.ToolTipOpening, AddressOf OnSeriesToolTipOpening
 
         ' Now load the history.
         LoadHistory()
