@@ -118,7 +118,7 @@ Public Class CustomADEHistoryViewModel
 
             If Me.Node IsNot Nothing Then
                 ' First get the historydata
-                Dim ResultTable As DataTable   ' changed to "result, otherwise DataGrid won't show tht data
+                Dim ResultTable As DataTable
                 ' SqlDateTime.MinValue is the earliest value SQL datetime accepts, so the full
                 ' history is loaded. DateTime.MinValue would be out of range.
                 ResultTable = ADECommon.DataInterface.GetNodeHistory(Me.Node.SourceId, Me.Node.NodeId, CType(System.Data.SqlTypes.SqlDateTime.MinValue, DateTime))
@@ -199,14 +199,14 @@ Public Class CustomADEHistoryViewModel
 
             ' The node is read back through its HID assignment to get the NodeId that the unit
             ' is set on.
-            Dim tmp As ADECommon.Node = ADECommon.DataInterface.GetAssignedNode(ADECommon.DataInterface.GetSourceId(Me.AppSpace.Id), m_HID, m_FieldName)
+            Dim assignedNode As ADECommon.Node = ADECommon.DataInterface.GetAssignedNode(ADECommon.DataInterface.GetSourceId(Me.AppSpace.Id), m_HID, m_FieldName)
 
             ' Assign the unit
-            ADECommon.DataInterface.SetNodeUnit(Me.AppSpace.Id, tmp.NodeId, m_UnitID)
+            ADECommon.DataInterface.SetNodeUnit(Me.AppSpace.Id, assignedNode.NodeId, m_UnitID)
 
             ' The field is assigned directly rather than through the Node property, so no
             ' reload happens here. The caller reloads after storing the value.
-            m_Node = ADECommon.DataInterface.GetNodeInfo(ADECommon.DataInterface.GetSourceId(Me.AppSpace.Id), newNodeID)   '  changed: must be NodeID, not ID
+            m_Node = ADECommon.DataInterface.GetNodeInfo(ADECommon.DataInterface.GetSourceId(Me.AppSpace.Id), newNodeID)
         End If
     End Sub
 End Class

@@ -297,7 +297,7 @@ Public Class ModuleADE
 #End Region
 
 #Region "IDisposable Support"
-    Private disposedValue As Boolean ' 定义冗余调用的检测方法
+    Private disposedValue As Boolean ' To detect redundant calls
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Dispose(True)
