@@ -27,31 +27,23 @@ Namespace Microsoft.Practices.Prism.Events
 
     ''' <summary>
     ''' Calls its subscribers on the publisher's thread, in the order they subscribed. The
-    ''' stand-in keeps every subscriber alive until it unsubscribes, whatever
-    ''' keepSubscriberReferenceAlive says.
+    ''' stand-in keeps every subscriber alive, whatever keepSubscriberReferenceAlive says.
     ''' </summary>
     Public Class CompositePresentationEvent(Of TPayload)
 
-        Private ReadOnly m_Subscribers As New Dictionary(Of SubscriptionToken, Action(Of TPayload))
+        Private ReadOnly m_Subscribers As New List(Of Action(Of TPayload))
 
         Public Function Subscribe(action As Action(Of TPayload), Optional keepSubscriberReferenceAlive As Boolean = False) As SubscriptionToken
-            Dim token As New SubscriptionToken()
             SyncLock m_Subscribers
-                m_Subscribers.Add(token, action)
+                m_Subscribers.Add(action)
             End SyncLock
-            Return token
+            Return New SubscriptionToken()
         End Function
-
-        Public Sub Unsubscribe(token As SubscriptionToken)
-            SyncLock m_Subscribers
-                m_Subscribers.Remove(token)
-            End SyncLock
-        End Sub
 
         Public Sub Publish(payload As TPayload)
             Dim subscribers As Action(Of TPayload)()
             SyncLock m_Subscribers
-                subscribers = m_Subscribers.Values.ToArray()
+                subscribers = m_Subscribers.ToArray()
             End SyncLock
             For Each subscriber In subscribers
                 subscriber(payload)
